@@ -58,7 +58,7 @@ Public Class LogConfig
 
     Private Const FILE_NAME_ACCESS_TEST As String = "accessTest.txt"
     Private Const FOLDER_NAME_LOG As String = "Log"
-    Private Const FILE_KEEP_RANGE As Integer = 90
+    Friend Const FILE_KEEP_RANGE As Integer = 90
 
     Public ReadOnly Property LogFactory As LogFactory
 

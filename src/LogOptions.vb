@@ -5,8 +5,7 @@ Public Class LogOptions
     Public Property CompanyName As String = Nothing
     Public Property ProductName As String = Nothing
     ''' <summary>
-    ''' An unset Integer is 0, and 0 is passed on as the keep range. The 90-day default applies
-    ''' only to the other constructor.
+    ''' Days that .log files are kept; unset, the 90-day default of the other constructor.
     ''' </summary>
-    Public Property FileKeepInterval As Integer = Nothing
+    Public Property FileKeepInterval As Integer = LogConfig.FILE_KEEP_RANGE
 End Class
