@@ -57,6 +57,11 @@ Public Class LogConfigTests
         Dim fallback As New LogConfig(LogConfig.PathType.CustomPath, Path.Combine(blocker, "Log"))
         Assert.Equal(Path.GetTempPath(), fallback.LogDirectory)
         Assert.True(File.Exists(fallback.LogFile))
+
+        ' A folder in the place of the access test file makes the write test fail.
+        Dim unwritable = NewFolder()
+        Directory.CreateDirectory(Path.Combine(unwritable, "accessTest.txt"))
+        Assert.Equal(Path.GetTempPath(), New LogConfig(LogConfig.PathType.CustomPath, unwritable).LogDirectory)
     End Sub
 
     <Fact>
@@ -107,7 +112,7 @@ Public Class LogConfigTests
         Assert.Contains("import line", ReadLog(config, "Main-Import"))
         Assert.Contains("import failed", ReadLog(config, "Main-Import-Error"))
         Assert.Contains("|Orders|WARN >> export line", ReadLog(config, "Main-Export"))
-        Assert.DoesNotContain("line", ReadLog(config, "Main").Replace(config.LogFile, ""))
+        Assert.DoesNotContain("line", ReadLog(config, "Main"))
     End Sub
 
     <Fact>
@@ -164,18 +169,18 @@ Public Class LogConfigTests
         Dim old = Path.Combine(folder, "old.log")
         Dim recent = Path.Combine(folder, "recent.log")
         Dim other = Path.Combine(folder, "old.txt")
-        For Each file In {old, recent, other}
-            IO.File.WriteAllText(file, "")
+        For Each name In {old, recent, other}
+            File.WriteAllText(name, "")
         Next
-        IO.File.SetLastWriteTime(old, Date.Now.AddDays(-91))
-        IO.File.SetLastWriteTime(recent, Date.Now.AddDays(-89))
-        IO.File.SetLastWriteTime(other, Date.Now.AddDays(-200))
+        File.SetLastWriteTime(old, Date.Now.AddDays(-91))
+        File.SetLastWriteTime(recent, Date.Now.AddDays(-89))
+        File.SetLastWriteTime(other, Date.Now.AddDays(-200))
 
         Dim config As New LogConfig(LogConfig.PathType.CustomPath, folder)
 
-        Assert.False(IO.File.Exists(old))
-        Assert.True(IO.File.Exists(recent))
-        Assert.True(IO.File.Exists(other))
+        Assert.False(File.Exists(old))
+        Assert.True(File.Exists(recent))
+        Assert.True(File.Exists(other))
         Dim text = ReadLog(config, "Main")
         Assert.Contains("Deleting [1] old logfiles that are marked for deletion in the range [last 90 days].", text)
         Assert.Contains("Deleted [1] old logfiles.", text)
