@@ -171,10 +171,10 @@ Public Class LogConfig
         ' date, but this value does not change.
         _LogFile = GetCurrentLogFilePath()
 
-        Dim h = GetLogger()
+        Dim logger = GetLogger()
         ' This is written before old files are removed, so the deletion messages go to the
         ' current file.
-        h.Info("Logging started for [{0}{1}] in [{2}]", logProductName, logFileSuffix, LogFile)
+        logger.Info("Logging started for [{0}{1}] in [{2}]", logProductName, logFileSuffix, LogFile)
 
 
         'Alte Dateien löschen
@@ -299,7 +299,7 @@ Public Class LogConfig
         ' Walks Environment.StackTrace. Frames from System.Environment are passed over. The
         ' first other frame is this method; it and the next frame, its direct caller, are
         ' skipped. The loop then stops at the first frame outside System.
-        Dim startWith As Integer = 2
+        Dim framesToSkip As Integer = 2
         Dim result As String = String.Empty
 
         ' Lines look like "at MyApp.Orders.Load()". Splitting on spaces and brackets leaves
@@ -308,31 +308,31 @@ Public Class LogConfig
         Dim partsOfStartTrace = startTrace.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
 
         For i As Integer = 0 To partsOfStartTrace.Length - 1
-            Dim originalStr = partsOfStartTrace(i)
-            Dim currentStr = originalStr.Split({" ", "<>", "(", ")"}, StringSplitOptions.RemoveEmptyEntries)
-            Dim info = currentStr(1)
+            Dim line = partsOfStartTrace(i)
+            Dim tokens = line.Split({" ", "<>", "(", ")"}, StringSplitOptions.RemoveEmptyEntries)
+            Dim frameName = tokens(1)
 
-            Dim pointIndex As Integer = info.LastIndexOf(".", StringComparison.Ordinal)
+            Dim pointIndex As Integer = frameName.LastIndexOf(".", StringComparison.Ordinal)
             If pointIndex > 0 Then
 
                 If IncludeMethodNames Then
                     ' Volle Länge, Methodennamen inklusive
-                    pointIndex = info.Count
+                    pointIndex = frameName.Count
                 End If
 
                 ' Cutting at the last dot drops the method, giving "MyApp.Orders". For
                 ' "MyApp.Orders..ctor" it gives "MyApp.Orders.", and the trim removes the
                 ' extra dot.
-                Dim cuttedResult = info.Substring(0, pointIndex)
+                Dim cuttedResult = frameName.Substring(0, pointIndex)
 
                 result = cuttedResult.TrimEnd("."c)
 
-                If Not result.StartsWith("System.Environment") AndAlso startWith <> 0 Then
+                If Not result.StartsWith("System.Environment") AndAlso framesToSkip <> 0 Then
 
                     ' The skip count assumes a fixed call depth. Adding a helper between the
                     ' caller and this method moves the result one frame.
-                    i += (startWith - 1)
-                    startWith = 0
+                    i += (framesToSkip - 1)
+                    framesToSkip = 0
                 Else
                     If Not result.StartsWith("System.") Then
 
