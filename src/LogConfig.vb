@@ -189,7 +189,6 @@ Public Class LogConfig
         Dim Log As Logger = GetLogger(className)
         Try
 
-            Dim result As Boolean = True
             Dim filesNotDeleted As Integer = 0
             Dim logDir As New DirectoryInfo(LogDirectory)
 
@@ -204,7 +203,7 @@ Public Class LogConfig
 
             If oldFiles.Count = 0 Then
                 Log.Info("No logfiles were marked for deletion in the range [last {0} days].", FileKeepRange)
-                Return result
+                Return True
             End If
 
             Log.Info("Deleting [{0}] old logfiles that are marked for deletion in the range [last {1} days].", oldFiles.Count, FileKeepRange)
@@ -323,9 +322,7 @@ Public Class LogConfig
                 ' Cutting at the last dot drops the method, giving "MyApp.Orders". For
                 ' "MyApp.Orders..ctor" it gives "MyApp.Orders.", and the trim removes the
                 ' extra dot.
-                Dim cuttedResult = frameName.Substring(0, pointIndex)
-
-                result = cuttedResult.TrimEnd("."c)
+                result = frameName.Substring(0, pointIndex).TrimEnd("."c)
 
                 If Not result.StartsWith("System.Environment") AndAlso framesToSkip <> 0 Then
 
@@ -378,14 +375,13 @@ Public Class LogConfig
         Config.AddRuleForAllLevels(TARGET_MEMORY, "*")
     End Sub
 
-    Private Function GetCurrentLogFilePath()
+    Private Function GetCurrentLogFilePath() As String
         Dim logEvent As New LogEventInfo With {
                 .TimeStamp = Date.Now
             }
         Dim target As FileTarget = _config.FindTargetByName(TARGET_DEFAULT)
         ' The event has no ModuleName, so the path is that of the file without a module part.
-        Dim path As String = target.FileName.Render(logEvent)
-        Return path
+        Return target.FileName.Render(logEvent)
     End Function
 
     Private Sub ReloadConfig(Optional Debug As Boolean = False)

@@ -20,7 +20,7 @@ Public Class Logger
 
     <DebuggerStepThrough>
     Public Sub EndBlock()
-        Dim blockMsg As String = $"<----- End of Block"
+        Dim blockMsg As String = "<----- End of Block"
         Dim logEventInfo = New LogEventInfo(LogLevel.Info, Name, blockMsg)
         Dim logEventInfoDebug = New LogEventInfo(LogLevel.Debug, Name, blockMsg)
         Dim callerStackBoundaryType As Type = GetType(Logger)
