@@ -405,7 +405,7 @@ Public Class LogConfig
             .Name = TARGET_DEFAULT,
             .Layout = LOG_FORMAT_DEFAULT,
             .MaxArchiveFiles = MAX_ARCHIVE_FILES_DEFAULT,
-            .ArchiveEvery = FileArchivePeriod.Day,
+            .ArchiveEvery = ARCHIVE_EVERY,
             .KeepFileOpen = KEEP_FILES_OPEN
         }
     End Function
@@ -416,7 +416,7 @@ Public Class LogConfig
             .Name = TARGET_ERROR_EX,
             .Layout = LOG_FORMAT_ERROR,
             .MaxArchiveFiles = MAX_ARCHIVE_FILES_DEFAULT,
-            .ArchiveEvery = FileArchivePeriod.Day,
+            .ArchiveEvery = ARCHIVE_EVERY,
             .KeepFileOpen = KEEP_FILES_OPEN
         }
     End Function
@@ -427,7 +427,7 @@ Public Class LogConfig
             .Name = TARGET_ERROR,
             .Layout = LOG_FORMAT_DEFAULT,
             .MaxArchiveFiles = MAX_ARCHIVE_FILES_DEFAULT,
-            .ArchiveEvery = FileArchivePeriod.Day,
+            .ArchiveEvery = ARCHIVE_EVERY,
             .KeepFileOpen = KEEP_FILES_OPEN
         }
     End Function
@@ -442,7 +442,7 @@ Public Class LogConfig
             .Name = TARGET_DEBUG,
             .Layout = LOG_FORMAT_DEBUG,
             .MaxArchiveFiles = MAX_ARCHIVE_FILES_DEFAULT,
-            .ArchiveEvery = FileArchivePeriod.Day,
+            .ArchiveEvery = ARCHIVE_EVERY,
             .KeepFileOpen = KEEP_FILES_OPEN_DEBUG,
             .OpenFileCacheTimeout = OPEN_FILE_CACHE_TIMEOUT,
             .AutoFlush = AUTO_FLUSH,
